@@ -213,6 +213,12 @@ Public Class FolderContentsDataSourceView
 
 #Region " Select "
 
+    Public Overrides ReadOnly Property CanSort() As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
     Protected Overrides Function ExecuteSelect(ByVal arguments As System.Web.UI.DataSourceSelectArguments) As System.Collections.IEnumerable
         ' Set up results table
         Dim dt As DataTable = New DataTable
