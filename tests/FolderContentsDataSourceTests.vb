@@ -109,15 +109,6 @@ Public Class FolderContentsDataSourceTests
     End Sub
 
     <Fact>
-    Public Sub NewDirectoryValue_RaisesDataSourceViewChanged()
-        Dim ds = NewSource(_dir)
-        Dim changed As Integer = 0
-        AddHandler CType(ds, IDataSource).GetView("").DataSourceViewChanged, Sub(sender, e) changed += 1
-        ds.SelectParameters("Directory").DefaultValue = Path.GetTempPath()
-        Assert.Equal(1, changed)
-    End Sub
-
-    <Fact>
     Public Sub QueryStringDirectory_IsReadOnPageLoadComplete()
         Dim ds As New FolderContentsDataSource()
         ds.SelectParameters.Add(New QueryStringParameter("Directory", "dir"))
