@@ -109,6 +109,7 @@ Public Class FolderContentsDataSource
 
     ' Update parameter values once the page has loaded
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
         AddHandler Page.LoadComplete, AddressOf OnPageLoadComplete
     End Sub
 
@@ -127,7 +128,7 @@ Public Class FolderContentsDataSource
     ' Save the state
     Protected Overrides Function SaveViewState() As Object
         Dim saveState(3) As Object
-        saveState(0) = MyBase.SaveControlState()
+        saveState(0) = MyBase.SaveViewState()
         If Not _selectParameters Is Nothing Then
             saveState(1) = DirectCast(_selectParameters, IStateManager).SaveViewState()
         End If
@@ -323,10 +324,10 @@ Public Class FolderContentsDataSourceView
         Dim eventArgs As FolderContentsDataSourceStatusEventArgs = New FolderContentsDataSourceStatusEventArgs(caughtException)
         OnUpdated(eventArgs)
 
-        ' If exception thrown, throw it
-        If Not caughtException Is Nothing Then
+        ' If exception thrown but not handled, throw it
+        If Not caughtException Is Nothing And Not eventArgs.ExceptionHandled Then
             Throw caughtException
-        Else
+        ElseIf caughtException Is Nothing Then
             affectedRows = 1
         End If
         Return affectedRows
@@ -369,10 +370,10 @@ Public Class FolderContentsDataSourceView
         Dim eventArgs As FolderContentsDataSourceStatusEventArgs = New FolderContentsDataSourceStatusEventArgs(caughtException)
         OnDeleted(eventArgs)
 
-        ' If exception thrown, throw it
-        If Not caughtException Is Nothing Then
+        ' If exception thrown but not handled, throw it
+        If Not caughtException Is Nothing And Not eventArgs.ExceptionHandled Then
             Throw caughtException
-        Else
+        ElseIf caughtException Is Nothing Then
             affectedRows = 1
         End If
         Return affectedRows

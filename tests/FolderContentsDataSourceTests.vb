@@ -86,11 +86,17 @@ Public Class FolderContentsDataSourceTests
         File.WriteAllText(Path.Combine(_dir, "a.txt"), "abc")
         Dim ds = NewSource(_dir)
         Dim updated As Exception = Nothing
-        AddHandler ds.Updated, Sub(sender, e) updated = e.Exception
+        Dim handled As Boolean = False
+        AddHandler ds.Updated, Sub(sender, e)
+                                   updated = e.Exception
+                                   e.ExceptionHandled = handled
+                               End Sub
         Dim thrown = Assert.Throws(Of InvalidOperationException)(Function() Update(ds, "a.txt", ""))
         Assert.Equal("New name is invalid", thrown.Message)
         Assert.Same(thrown, updated)
         Assert.Throws(Of ArgumentException)(Function() Update(ds, "a.txt", "../x"))
+        handled = True
+        Assert.Equal(0, Update(ds, "a.txt", ""))
         Assert.True(File.Exists(Path.Combine(_dir, "a.txt")))
     End Sub
 
@@ -98,14 +104,18 @@ Public Class FolderContentsDataSourceTests
     Public Sub Delete_RemovesFileAndEmptyFolder()
         File.WriteAllText(Path.Combine(_dir, "a.txt"), "abc")
         Directory.CreateDirectory(Path.Combine(_dir, "sub"))
+        Directory.CreateDirectory(Path.Combine(_dir, "full", "x"))
         Dim ds = NewSource(_dir)
         Dim deleted As Integer = 0
-        AddHandler ds.Deleted, Sub(sender, e) If e.Exception Is Nothing Then deleted += 1
-        For Each name As String In {"a.txt", "sub"}
+        AddHandler ds.Deleted, Sub(sender, e)
+                                   If e.Exception Is Nothing Then deleted += 1
+                                   e.ExceptionHandled = True
+                               End Sub
+        For Each name As String In {"a.txt", "sub", "full"}
             CType(ds, IDataSource).GetView("").Delete(New Hashtable(), New Hashtable() From {{"Name", name}}, Function(count, ex) False)
         Next
         Assert.Equal(2, deleted)
-        Assert.Empty(Directory.GetFileSystemEntries(_dir))
+        Assert.Equal({Path.Combine(_dir, "full")}, Directory.GetFileSystemEntries(_dir))
     End Sub
 
     <Fact>
