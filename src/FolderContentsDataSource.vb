@@ -19,17 +19,17 @@ Public Class FolderContentsDataSource
 
 #Region " Private Members "
 
-    Private _FolderContentsView As FolderContentsDataSourceView
+    Private _folderContentsView As FolderContentsDataSourceView
     Private _selectParameters As ParameterCollection
 
 #End Region
 
     Private ReadOnly Property FolderContentsView() As FolderContentsDataSourceView
         Get
-            If _FolderContentsView Is Nothing Then
-                _FolderContentsView = New FolderContentsDataSourceView(Me, "System")
+            If _folderContentsView Is Nothing Then
+                _folderContentsView = New FolderContentsDataSourceView(Me, "System")
             End If
-            Return _FolderContentsView
+            Return _folderContentsView
         End Get
     End Property
 
